@@ -327,7 +327,7 @@ Public Class OLEDBAccess
 #Region "TemplateUpgrade"
   Public Function UpgradeTemplateAccess3_0() As Boolean
     Dim cmd As New OleDbCommand("", conn)
-    Dim sd As New SchemaData()
+    Dim sd As New SchemaData(Me.conn.ConnectionString)
     Dim cmdUID As New OleDbCommand("", conn)
     Dim startUid As Integer
     Dim tableName, getDataCommand As String
@@ -359,7 +359,7 @@ Public Class OLEDBAccess
       Throw New Exception(ex.Message)
     End Try
 
-    Dim theDataTables As List(Of String) = sd(0)
+    Dim theDataTables As List(Of String) = sd.categories(False)
     Dim theLinkTables As List(Of String) = GetTableList()
 
 
@@ -627,7 +627,7 @@ Public Class OLEDBAccess
     Dim sd As New SchemaData(Me.conn.ConnectionString)
     Dim t As New DataTable
     Try
-      Dim dataTableList As List(Of String) = sd.GetDataTableList(False)
+      Dim dataTableList As List(Of String) = sd.categories(False)
       For Each tbl In dataTableList
         sql = String.Format("SELECT TOP 1 * from [{0}]", tbl)
         Using tblTop = New DataTable
@@ -660,7 +660,7 @@ Public Class OLEDBAccess
   Public Function CreateVersionTable() As Boolean
     Dim tempTable As String, flds As String = "", vals As String = "", zeros As String = ""
     Dim sd As New SchemaData(Me.conn.ConnectionString)
-    Dim dataTableList As List(Of String) = sd.GetDataTableList(False)
+    Dim dataTableList As List(Of String) = sd.categories(False)
     For Each tempTable In dataTableList
       flds += "[" & tempTable & "] INTEGER , "
       vals += "[" & tempTable & "], "

@@ -525,7 +525,7 @@ Public Class SQLServer
         Dim TableSchema = New SchemaData(cnString)
         Dim strValues As String = ""
         Dim values As String = ""
-        columns = TableSchema.GetTableNames(False)
+        columns = TableSchema.categories(False)
         For Each column As String In columns
             ' With tables A and B this builds "[A] int , [B] int " and "[A], [B]", and "0, 0" as
             ' the values.

@@ -1,0 +1,12 @@
+CREATE TABLE sysSchema (Rank INTEGER, Category TEXT(255), Relationship TEXT(255), Child TEXT(255), ChildTable TEXT(255), LinkTable TEXT(255));
+CREATE TABLE sysCombo (ID TEXT(255), Item1 TEXT(255));
+CREATE TABLE sysPreferences (DiagramPath TEXT(255), TemplateVersion TEXT(10), Polling TEXT(5), PollingInterval TEXT(10));
+INSERT INTO sysPreferences (DiagramPath, TemplateVersion, Polling, PollingInterval) VALUES ('', '3.0', '0', '15');
+CREATE TABLE sysUID (ID INTEGER PRIMARY KEY, UID INTEGER);
+INSERT INTO sysUID (ID, UID) VALUES (1, 1);
+CREATE TABLE sysLogin (Login TEXT(20), DiagramPath TEXT(200));
+CREATE TABLE [Function] (ID INTEGER NOT NULL PRIMARY KEY, [Number] TEXT(255), Name TEXT(255), Description TEXT, Number1 INTEGER, Number2 INTEGER, Number3 INTEGER, Number4 INTEGER, Number5 INTEGER, Number6 INTEGER, Diagram_FFBD BLOB, Diagram_Interfaces BLOB, FFBDLock_hide INTEGER DEFAULT 0, InterfaceLock_hide INTEGER DEFAULT 0);
+CREATE TABLE LinkFunctionFunction (ParentID INTEGER, ChildID INTEGER);
+INSERT INTO sysSchema (Rank, Category, Relationship, Child, ChildTable, LinkTable) VALUES (1, 'Function', 'Comprises', 'Function', 'Function', 'LinkFunctionFunction');
+CREATE TABLE sysTableVersions ([Function] INTEGER);
+INSERT INTO sysTableVersions ([Function]) VALUES (0);
