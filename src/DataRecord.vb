@@ -70,7 +70,7 @@ Public Class DataRecord
 				If preference = "DiagramPath" Then
 					SQLquery = String.Format("UPDATE [sysLogin] SET  {0}='{1}' WHERE Login='{2}'", preference, Replace(value, "'", "''"), Replace(login, "'", "''"))
 				ElseIf preference = "Login" Then
-					SQLquery = String.Format("INSERT INTO [sysLogin] (Login) VALUES ('{0}')", preference)
+					SQLquery = String.Format("INSERT INTO [sysLogin] (Login) VALUES ('{0}')", Replace(value, "'", "''"))
 				End If
 
 				mySQLServer.SetToSQLServer(SQLquery, errormessage)
@@ -993,14 +993,15 @@ Public Class DataRecord
 		Dim cmdstring As String
 		Dim hideValue As Integer
 
+		cmdstring = String.Format("SELECT {0}Lock_hide FROM  [{1}] WHERE ID={2}", diagramType, cls, ID)
 		Try
 			If DBAccess Then
-
+				Return myAccess.ScalarAccess(cmdstring, "Error getting diagram lock value") = 1
 			Else
 				Using cn As New SqlConnection(cnString)
 					cn.Open()
 					Using cmd As New SqlCommand("", cn)
-						cmd.CommandText = String.Format("SELECT {0}Lock_hide FROM  [{1}] WHERE ID={2}", diagramType, cls, ID)
+						cmd.CommandText = cmdstring
 						hideValue = CInt(cmd.ExecuteScalar())
 						Return hideValue = 1
 					End Using
@@ -1025,11 +1026,11 @@ Public Class DataRecord
 		End If
 
 		message = "Error setting FFBD Diagram lock value."
+		cmdstring = String.Format("UPDATE [{0}] SET {1}Lock_hide={2} where ID={3}", cls, diagramType, lockValue, ID)
 		Try
 			If DBAccess Then
-
+				myAccess.SetToAccess(cmdstring, message)
 			Else
-				cmdstring = String.Format("UPDATE [{0}] SET {1}Lock_hide={2} where ID={3}", cls, diagramType, lockValue, ID)
 				mySQLServer.SetToSQLServer(cmdstring, message)
 			End If
 			Return True
@@ -1041,16 +1042,17 @@ Public Class DataRecord
 	Public Function GetClassVersion(ByVal className As String) As Integer
 		Dim cmdstring As String
 		Dim myVersion As Integer
-		Dim errormessage As String
+		Dim errormessage As String = "Failed to get class version"
 
+		cmdstring = String.Format("SELECT [{0}] FROM  sysTableVersions", className)
 		Try
 			If DBAccess Then
-
+				Return myAccess.ScalarAccess(cmdstring, errormessage)
 			Else
 				Using cn As New SqlConnection(cnString)
 					cn.Open()
 					Using cmd As New SqlCommand("", cn)
-						cmd.CommandText = String.Format("SELECT [{0}] FROM  sysTableVersions", className)
+						cmd.CommandText = cmdstring
 						myVersion = CInt(cmd.ExecuteScalar())
 						Return myVersion
 					End Using
@@ -1069,7 +1071,7 @@ Public Class DataRecord
 
 		Try
 			If DBAccess Then
-
+				Return myAccess.UpdateClassVersion(className)
 			Else
 				classVersion = mySQLServer.UpdateClassVersion(className)
 				Return classVersion

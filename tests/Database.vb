@@ -33,3 +33,27 @@ Public Module Database
         Return d
     End Function
 End Module
+
+Public Module Fixtures
+    ''' <summary>The first value the statement selects.</summary>
+    Public Function Value(cnString As String, sql As String) As Object
+        Return Run(cnString, sql).Rows(0)(0)
+    End Function
+
+    ''' <summary>The column's values in the table's row order.</summary>
+    Public Function Column(table As DataTable, name As String) As String()
+        Return table.Rows.Cast(Of DataRow).Select(Function(row) Convert.ToString(row(name))).ToArray()
+    End Function
+
+    ''' <summary>Adds the entity Item and the relationship Function Performs Item.</summary>
+    Public Function WithItems(cnString As String) As DataRecord
+        Dim schema As New SchemaData(cnString)
+        schema.AddNewEntity("Item")
+        schema.AddRelationship("Function", "Item", "Performs", "Performed By")
+        Return New DataRecord(cnString)
+    End Function
+
+    Public Function NewFunction(data As DataRecord, name As String, number As String, Optional table As String = "Function") As Integer
+        Return data.CreateRecord(table, Props("Name", name, "Description", name & " description", "Number", number))
+    End Function
+End Module
