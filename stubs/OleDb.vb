@@ -54,6 +54,19 @@ Namespace System.Data.OleDb
             Return New Exception(String.Format("The Microsoft Access database engine cannot find the input table or query '{0}'. Make sure it exists and that its name is spelled correctly.", missing.Groups(1).Value))
         End Function
 
+        ''' <summary>Runs sql on SQLite as it stands, with @table bound to table.</summary>
+        Private Function Query(sql As String, table As String) As DataTable
+            Using cmd = Inner.CreateCommand()
+                cmd.CommandText = sql
+                cmd.Parameters.AddWithValue("@table", If(table, CObj(DBNull.Value)))
+                Dim dt As New DataTable
+                Using reader = cmd.ExecuteReader()
+                    dt.Load(reader)
+                End Using
+                Return dt
+            End Using
+        End Function
+
         Public Overrides Function GetSchema(collectionName As String) As DataTable
             Return GetSchema(collectionName, New String(3) {})
         End Function

@@ -24,19 +24,6 @@ Namespace StandIn
             Return ex
         End Function
 
-        ''' <summary>Runs sql on SQLite as it stands, with @table bound to table.</summary>
-        Friend Function Query(sql As String, table As String) As DataTable
-            Using cmd = Inner.CreateCommand()
-                cmd.CommandText = sql
-                cmd.Parameters.AddWithValue("@table", If(table, CObj(DBNull.Value)))
-                Dim dt As New DataTable
-                Using reader = cmd.ExecuteReader()
-                    dt.Load(reader)
-                End Using
-                Return dt
-            End Using
-        End Function
-
         Public Overrides Property ConnectionString As String
             Get
                 Return given
@@ -108,11 +95,16 @@ Namespace StandIn
             End Get
         End Property
 
+        Private ReadOnly Property Engine As StandInConnection
+            Get
+                Return DbConnection
+            End Get
+        End Property
+
         ''' <summary>A SQLite command for this command's text, with this command's parameter values.</summary>
-        Private Function ForSqlite(ByRef cn As StandInConnection) As SqliteCommand
-            cn = DbConnection
-            Dim cmd = cn.Inner.CreateCommand()
-            cmd.CommandText = cn.Translate(CommandText)
+        Private Function ForSqlite() As SqliteCommand
+            Dim cmd = Engine.Inner.CreateCommand()
+            cmd.CommandText = Engine.Translate(CommandText)
             For Each p As StandInParameter In params
                 cmd.Parameters.AddWithValue(p.ParameterName, If(p.Value, DBNull.Value))
             Next
@@ -120,35 +112,32 @@ Namespace StandIn
         End Function
 
         Public Overrides Function ExecuteNonQuery() As Integer
-            Dim cn As StandInConnection = Nothing
-            Using cmd = ForSqlite(cn)
+            Using cmd = ForSqlite()
                 If cmd.CommandText = "" Then Return 0
                 Try
                     Return cmd.ExecuteNonQuery()
                 Catch ex As SqliteException
-                    Throw cn.Translate(ex)
+                    Throw Engine.Translate(ex)
                 End Try
             End Using
         End Function
 
         Public Overrides Function ExecuteScalar() As Object
-            Dim cn As StandInConnection = Nothing
-            Using cmd = ForSqlite(cn)
+            Using cmd = ForSqlite()
                 Try
                     Return cmd.ExecuteScalar()
                 Catch ex As SqliteException
-                    Throw cn.Translate(ex)
+                    Throw Engine.Translate(ex)
                 End Try
             End Using
         End Function
 
         Protected Overrides Function ExecuteDbDataReader(behavior As CommandBehavior) As DbDataReader
-            Dim cn As StandInConnection = Nothing
-            Dim cmd = ForSqlite(cn)
+            Dim cmd = ForSqlite()
             Try
                 Return cmd.ExecuteReader(behavior)
             Catch ex As SqliteException
-                Throw cn.Translate(ex)
+                Throw Engine.Translate(ex)
             End Try
         End Function
 

@@ -32,9 +32,7 @@ Public Module Database
         Next
         Return d
     End Function
-End Module
 
-Public Module Fixtures
     ''' <summary>The first value the statement selects.</summary>
     Public Function Value(cnString As String, sql As String) As Object
         Return Run(cnString, sql).Rows(0)(0)
