@@ -40,7 +40,7 @@ Public Class DataRecord
 				myDataTable = mySQLServer.GetFromSQLServer(SQLquery, errormessage, False)
 				SQLquery = String.Format("SELECT DiagramPath FROM sysLogin WHERE Login='{0}'", Replace(login, "'", "''"))
 				myDataTable2 = mySQLServer.GetFromSQLServer(SQLquery, errormessage, False)
-				If myDataTable.Rows(0)("DiagramPath") IsNot DBNull.Value Then
+				If myDataTable2.Rows.Count > 0 AndAlso myDataTable2.Rows(0)("DiagramPath") IsNot DBNull.Value Then
 					myDataTable.Rows(0)("DiagramPath") = myDataTable2.Rows(0)("DiagramPath")
 				Else
 					myDataTable.Rows(0)("DiagramPath") = ""
@@ -116,10 +116,7 @@ Public Class DataRecord
 		Dim SQLquery As String = String.Format("SELECT {0} FROM [{1}] WHERE ID={2}", propertiesClause, dataTableName, ID)
 		Dim errormessage As String = "Failed to get record"
 
-		For Each key As String In properties.Keys
-			propertiesClause = String.Format("{0}, ", key)
-		Next
-		propertiesClause.Remove(propertiesClause.Length - 2, 1)
+		propertiesClause = String.Join(", ", properties.Keys)
 
 		Try
 			If DBAccess Then

@@ -14,6 +14,9 @@ Public Class DataRecordTests
             Assert.Equal("", CStr(data.GetPreferences("bob").Rows(0)("DiagramPath")))
             data.SetPreferences("Login", "cy")
             Assert.Equal(1, CInt(Value(cn, "SELECT COUNT(*) FROM sysLogin WHERE Login='cy'")))
+            Assert.Equal("", CStr(data.GetPreferences("nobody").Rows(0)("DiagramPath")))
+            Run(cn, "UPDATE sysPreferences SET DiagramPath = NULL")
+            Assert.Equal("/diagrams/ann's", CStr(data.GetPreferences("ann").Rows(0)("DiagramPath")))
         End If
     End Sub
 
