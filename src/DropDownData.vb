@@ -184,21 +184,21 @@ Public Class DropDownData
                 ' OleDb binds parameters by position, not by name. @ID must be added last
                 ' because its placeholder comes last in the UPDATE text.
                 cmd.Parameters.AddWithValue("@ID", If(ID, ""))
-                ' This is true only when there is exactly one more item than columns. For
-                ' example, 6 items against Item1..Item5 gives i = 7 = 5 + 2, so Item6 is
-                ' added. The ALTER must run before the UPDATE, which already refers to Item6.
-                If i = colCount + 2 Then
+                ' One column is added for each item beyond the columns. For example, 7 items
+                ' against Item1..Item5 gives i = 8, so Item6 and Item7 are added. The ALTER must
+                ' run before the UPDATE, which already refers to them.
+                For c = colCount + 1 To i - 1
 
                     ' add an extra column to the table to accommodate the extra item
 
-                    cmd.CommandText = String.Format("ALTER TABLE sysCombo ADD COLUMN Item{0} TEXT(255)", colCount + 1)
+                    cmd.CommandText = String.Format("ALTER TABLE sysCombo ADD COLUMN Item{0} TEXT(255)", c)
                     Try
                         cmd.ExecuteNonQuery()
                     Catch ex As Exception
                         Throw New ApplicationException("Failed to add extra column to combo list: " + ex.Message)
                     End Try
 
-                End If
+                Next
 
                 cmd.CommandText = cmdText
                 Try
@@ -244,18 +244,18 @@ Public Class DropDownData
                 cmd.Parameters.AddWithValue("@ID", If(ID, ""))
                 ' Same growth rule as the Access branch. SQL Server uses ADD without COLUMN
                 ' and VARCHAR instead of TEXT.
-                If i = colCount + 2 Then
+                For c = colCount + 1 To i - 1
 
                     ' add an extra column to the table to accommodate the extra item
 
-                    cmd.CommandText = String.Format("ALTER TABLE sysCombo ADD Item{0} VARCHAR(255)", colCount + 1)
+                    cmd.CommandText = String.Format("ALTER TABLE sysCombo ADD Item{0} VARCHAR(255)", c)
                     Try
                         cmd.ExecuteNonQuery()
                     Catch ex As Exception
                         Throw New ApplicationException("Failed to add extra column to combo list: " + ex.Message)
                     End Try
 
-                End If
+                Next
 
                 cmd.CommandText = cmdText
                 Try

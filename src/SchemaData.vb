@@ -716,7 +716,7 @@ Public Class SchemaData
         propList.Remove("Number4")
         propList.Remove("Number5")
         propList.Remove("Number6")
-        propList.Remove("Diagram")
+        propList.RemoveAll(Function(p) p Like "Diagram*")
         propList.Remove("ID")
 
         Return propList
@@ -1001,7 +1001,7 @@ Public Class SchemaData
             Sql = String.Format("INSERT INTO sysSchema (Rank, Category, Relationship, Child, ChildTable, LinkTable) Values({0},'{1}','{2}','{3}','{4}','{5}')", RankNoChild, SqlLiteral(child), SqlLiteral(revRel), SqlLiteral(revRel), SqlLiteral(parent), SqlLiteral("Link" & parent & fwdRel))
         Else
             'Check if parent has a relationship with child already (multiplicities)
-            Sql = String.Format("SELECT Category, Relationship FROM sysSchema WHERE Category='{0}' AND Relationship='{1}'", SqlLiteral(child), SqlLiteral(revRel))
+            Sql = String.Format("SELECT Category, Relationship FROM sysSchema WHERE Category='{0}' AND Relationship Like '{1}%'", SqlLiteral(child), SqlLiteral(revRel))
 
             'Adding ability to add multiple relationships for data egress of form Relationship(1), Relationship(2)
             tbl.Clear()

@@ -6,8 +6,8 @@ Public Class SchemaTests
         Dim lists As New DropDownData(cn)
         Assert.Equal({"Colour", "Shape"}, lists.GetListOfNames())
         lists.UpdateItems("Colour", New List(Of String) From {"Red", "Green"})
-        lists.UpdateItems("Colour", New List(Of String) From {"Red", "Green", "Blue"})
-        Assert.Equal({"Red", "Green", "Blue"}, lists.GetDropDownItems("Colour"))
+        lists.UpdateItems("Colour", New List(Of String) From {"Red", "Green", "Blue", "Grey"})
+        Assert.Equal({"Red", "Green", "Blue", "Grey"}, lists.GetDropDownItems("Colour"))
         lists.UpdateItems("Colour", New List(Of String) From {"Teal"})
         Assert.Equal({"Teal"}, lists.GetDropDownItems("Colour"))
         Assert.True(IsDBNull(Value(cn, "SELECT Item3 FROM sysCombo WHERE ID='Colour'")))
@@ -67,13 +67,13 @@ Public Class SchemaTests
     Public Sub AddsAndRemovesProperties(access As Boolean)
         Dim cn = Fresh(access)
         Dim schema As New SchemaData(cn)
-        Assert.Equal({"Number", "Name", "Description", "Diagram_FFBD", "Diagram_Interfaces", "FFBDLock_hide", "InterfaceLock_hide"}, schema.GetProperties("Function"))
+        Assert.Equal({"Number", "Name", "Description", "FFBDLock_hide", "InterfaceLock_hide"}, schema.GetProperties("Function"))
         schema.AddProperty("Function", "Colour")
         schema.AddProperty("Function", "cmbShape")
-        Assert.Equal({"Colour", "cmbShape"}, schema.GetProperties("Function").Skip(7))
+        Assert.Equal({"Colour", "cmbShape"}, schema.GetProperties("Function").Skip(5))
         Assert.Equal({"cmbShape"}, New DropDownData(cn).GetListOfNames())
         schema.RemoveProperty("Function", "Colour")
-        Assert.Equal({"cmbShape"}, schema.GetProperties("Function").Skip(7))
+        Assert.Equal({"cmbShape"}, schema.GetProperties("Function").Skip(5))
     End Sub
 
     <Theory, InlineData(True), InlineData(False)>
@@ -109,6 +109,11 @@ Public Class SchemaTests
         Assert.DoesNotContain(rows(), Function(r) r.EndsWith("LinkFunctionItem") OrElse r.EndsWith("LinkFunctionPart"))
         Assert.DoesNotContain("Performs", schema.Relationships("Function").Keys)
         Assert.StartsWith("Error: No relationship table found.", Assert.ThrowsAny(Of Exception)(Sub() schema.DeleteRelationship("Item", "Part")).Message)
+        schema.AddNewEntity("Step")
+        For Each parent In {"Function", "Item", "Part"}
+            schema.AddRelationship(parent, "Step", "Leads", "Led By")
+        Next
+        Assert.Equal({"Comprises", "Led By", "Led By2", "Led By3"}, New SchemaData(cn).Relationships("Step").Keys.Order())
     End Sub
 
     <Theory, InlineData(True), InlineData(False)>
