@@ -59,28 +59,29 @@ Public Class OLEDBAccess
     Dim outBuff(ChunkSize - 1) As Byte
 
     Try
-      Dim cmd As OleDbCommand = New OleDbCommand(strSQL, conn)
-      ' SequentialAccess streams the column instead of buffering the row, so bytes must be read
-      ' at increasing offsets.
-      Dim reader As OleDbDataReader = cmd.ExecuteReader(CommandBehavior.SequentialAccess)
-      ' Every returned row is appended to the same writer, so the query should select a single
-      ' diagram.
-      While reader.Read()
-        startIndex = 0
-        retVal = reader.GetBytes(0, startIndex, outBuff, 0, ChunkSize)
-        ' A full chunk means more may follow; the last GetBytes returns fewer than ChunkSize.
-        ' For 250 bytes this writes 100, 100, then 50; for exactly 200 the final call returns 0
-        ' and writes nothing.
-        Do While retVal = ChunkSize
-          bw.Write(outBuff)
-          bw.Flush()
-          startIndex += ChunkSize
-          retVal = reader.GetBytes(0, startIndex, outBuff, 0, ChunkSize)
-        Loop
-        bw.Write(outBuff, 0, CInt(retVal))
-        bw.Flush()
-      End While
-      reader.Close()
+      Using cmd As OleDbCommand = New OleDbCommand(strSQL, conn)
+        ' SequentialAccess streams the column instead of buffering the row, so bytes must be read
+        ' at increasing offsets.
+        Using reader As OleDbDataReader = cmd.ExecuteReader(CommandBehavior.SequentialAccess)
+          ' Every returned row is appended to the same writer, so the query should select a single
+          ' diagram.
+          While reader.Read()
+            startIndex = 0
+            retVal = reader.GetBytes(0, startIndex, outBuff, 0, ChunkSize)
+            ' A full chunk means more may follow; the last GetBytes returns fewer than ChunkSize.
+            ' For 250 bytes this writes 100, 100, then 50; for exactly 200 the final call returns 0
+            ' and writes nothing.
+            Do While retVal = ChunkSize
+              bw.Write(outBuff)
+              bw.Flush()
+              startIndex += ChunkSize
+              retVal = reader.GetBytes(0, startIndex, outBuff, 0, ChunkSize)
+            Loop
+            bw.Write(outBuff, 0, CInt(retVal))
+            bw.Flush()
+          End While
+        End Using
+      End Using
 
     Catch ex As Exception
       Throw New ApplicationException(strError & ": " & ex.Message)
@@ -391,12 +392,12 @@ Public Class OLEDBAccess
             For Each oneLink In theLinkTables
               If oneLink Like "Link" & item & "*" Then
                 ' Link tables named "Link" plus this table hold its IDs as ParentID, and those
-                ' ending in the table name hold them as ChildID; both get the same negative
-                ' number as the row itself.
+                ' named "Link" plus a data table plus this table hold them as ChildID; both get
+                ' the same negative number as the row itself.
                 UpdateLinkTables(oneLink, "Parent", dt.Rows(i)("ID"), startUid)
                 allUpdatedLinkTables.Add(oneLink)
               End If
-              If oneLink Like "Link*" & item Then
+              If oneLink Like "Link*" & item AndAlso theDataTables.Contains(oneLink.Substring(4, oneLink.Length - 4 - item.Length)) Then
                 UpdateLinkTables(oneLink, "Child", dt.Rows(i)("ID"), startUid)
                 allUpdatedLinkTables.Add(oneLink)
               End If
@@ -694,9 +695,9 @@ Public Class OLEDBAccess
             da.Fill(dt)
             Return True
           Catch ex As Exception
-            ' Only this exact missing-table message leads on to creating sysLogin; any other
-            ' error aborts, and an existing table returns True without change.
-            If ex.Message = "The Microsoft Access database engine cannot find the input table or query 'sysLogin'. Make sure it exists and that its name is spelled correctly." Then
+            ' Only a missing sysLogin leads on to creating it; any other error aborts, and an
+            ' existing table returns True without change.
+            If Not Me.TableExistsAccess("sysLogin", "Failed to Upgrade the CA Database") Then
 
             Else
               Throw New ApplicationException("Failed to Upgrade the CA Database: " & ex.Message)

@@ -60,6 +60,8 @@ Public Class UpgradeTests
         Dim cn = Fresh(True)
         Dim schema As New SchemaData(cn)
         schema.AddNewEntity("Item")
+        schema.AddNewEntity("SubItem")
+        schema.AddRelationship("Function", "SubItem", "Uses", "Used By")
         For Each rel In {"Performs", "Input", "Output"}
             schema.AddRelationship("Function", "Item", rel, If(rel = "Performs", "Performed By", rel & " To"))
         Next
@@ -67,7 +69,8 @@ Public Class UpgradeTests
             "INSERT INTO [Function] (ID, Name) VALUES (5, 'Steer')", "INSERT INTO [Function] (ID, Name) VALUES (7, 'Turn')",
             "INSERT INTO Item (ID, Name) VALUES (5, 'Rudder')", "INSERT INTO Item (ID, Name) VALUES (6, 'Wheel')",
             "INSERT INTO LinkFunctionFunction VALUES (5, 7)", "INSERT INTO LinkFunctionItem VALUES (5, 6)",
-            "INSERT INTO LinkFunctionInput VALUES (7, 5)", "INSERT INTO LinkFunctionOutput VALUES (5, 5)")
+            "INSERT INTO LinkFunctionInput VALUES (7, 5)", "INSERT INTO LinkFunctionOutput VALUES (5, 5)",
+            "INSERT INTO SubItem (ID, Name) VALUES (5, 'Bolt')", "INSERT INTO LinkFunctionSubItem VALUES (7, 5)")
         Dim upgrade = Access(cn)
         Assert.Equal("PrimaryKey", upgrade.GetPrimaryKeyName("Item"))
         Assert.Equal("NoPrimaryKey", upgrade.GetPrimaryKeyName("Function"))
@@ -76,7 +79,8 @@ Public Class UpgradeTests
         Assert.Equal("1:Steer 2:Turn", ids("[Function]"))
         Assert.Equal("3:Rudder 4:Wheel", ids("Item"))
         Assert.Equal({"1:2", "1:4", "2:3", "1:3"}, {ids("LinkFunctionFunction"), ids("LinkFunctionItem"), ids("LinkFunctionInput"), ids("LinkFunctionOutput")})
-        Assert.Equal(5, CInt(Value(cn, "SELECT UID FROM sysUID")))
+        Assert.Equal("2:5", ids("LinkFunctionSubItem"))
+        Assert.Equal(6, CInt(Value(cn, "SELECT UID FROM sysUID")))
         Assert.Equal("3.0", CStr(Value(cn, "SELECT TemplateVersion FROM sysPreferences")))
         Assert.Equal({"PK_Function", "PK_Item"}, {upgrade.GetPrimaryKeyName("Function"), upgrade.GetPrimaryKeyName("Item")})
     End Sub
