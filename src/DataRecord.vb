@@ -424,9 +424,9 @@ Public Class DataRecord
 		Dim errormessage2 As String = "Failed to update number"
 		Dim newNumber As String()
 
-		Dim binaryProperties As String() = {"entityType", "ID", "Number1", "Number2", "Number3", "Number4", "Number5", "Number6", "Diagram_FFBD", "Diagram_Interfaces", "FFBDLock_hide", "InterfaceLock_hide"}
+		Dim restrictedProperties As String() = {"entityType", "ID", "Number1", "Number2", "Number3", "Number4", "Number5", "Number6", "Diagram_FFBD", "Diagram_Interfaces", "FFBDLock_hide", "InterfaceLock_hide"}
 
-		For Each prop As String In binaryProperties
+		For Each prop As String In restrictedProperties
 			If myProperties.Keys.Contains(prop) Then
 				myProperties.Remove(prop)
 			End If

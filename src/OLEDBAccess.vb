@@ -474,9 +474,9 @@ Public Class OLEDBAccess
 
   Public Function GetPrimaryKeyName(tablename As String) As String
     Try
-      Dim test As DataTable = conn.GetOleDbSchemaTable(OleDbSchemaGuid.Primary_Keys, New Object() {Nothing, Nothing, tablename})
-      If test.Rows.Count > 0 Then
-        Return CStr(test.Rows(0)(7))
+      Dim keys As DataTable = conn.GetOleDbSchemaTable(OleDbSchemaGuid.Primary_Keys, New Object() {Nothing, Nothing, tablename})
+      If keys.Rows.Count > 0 Then
+        Return CStr(keys.Rows(0)(7))
       Else
         Return "NoPrimaryKey"
       End If
@@ -574,15 +574,15 @@ Public Class OLEDBAccess
           If t2.Columns(j).ColumnName = "Diagram" Then
             ' Diagram is renamed by adding Diagram_FFBD, copying the data across and dropping
             ' the old column; a second diagram column is then added empty.
-            Dim temp4 As OleDbCommand = New OleDbCommand("ALTER TABLE " & tableName & " ADD COLUMN Diagram_FFBD OLEOBJECT", Me.conn)
-            temp4.ExecuteNonQuery()
-            temp4.CommandText = "UPDATE " & tableName & " SET Diagram_FFBD = Diagram"
-            temp4.ExecuteNonQuery()
-            temp4.CommandText = "ALTER TABLE " & tableName & " DROP COLUMN Diagram"
-            temp4.ExecuteNonQuery()
-            temp4.CommandText = "ALTER TABLE " & tableName & " ADD COLUMN Diagram_Interfaces OLEOBJECT"
-            temp4.ExecuteNonQuery()
-            temp4.Dispose()
+            Dim diagramCmd As OleDbCommand = New OleDbCommand("ALTER TABLE " & tableName & " ADD COLUMN Diagram_FFBD OLEOBJECT", Me.conn)
+            diagramCmd.ExecuteNonQuery()
+            diagramCmd.CommandText = "UPDATE " & tableName & " SET Diagram_FFBD = Diagram"
+            diagramCmd.ExecuteNonQuery()
+            diagramCmd.CommandText = "ALTER TABLE " & tableName & " DROP COLUMN Diagram"
+            diagramCmd.ExecuteNonQuery()
+            diagramCmd.CommandText = "ALTER TABLE " & tableName & " ADD COLUMN Diagram_Interfaces OLEOBJECT"
+            diagramCmd.ExecuteNonQuery()
+            diagramCmd.Dispose()
             Exit For
           End If
 
@@ -591,11 +591,11 @@ Public Class OLEDBAccess
       Next
       ' Adding TemplateVersion fails if the column already exists, so this upgrade can run only
       ' once per database.
-      Dim Temp2 As OleDbCommand = New OleDbCommand("ALTER TABLE sysPreferences ADD COLUMN TemplateVersion TEXT", Me.conn)
-      Temp2.ExecuteNonQuery()
-      Temp2.CommandText = "UPDATE sysPreferences SET TemplateVersion='2.0'"
-      Temp2.ExecuteNonQuery()
-      Temp2.Dispose()
+      Dim versionCmd As OleDbCommand = New OleDbCommand("ALTER TABLE sysPreferences ADD COLUMN TemplateVersion TEXT", Me.conn)
+      versionCmd.ExecuteNonQuery()
+      versionCmd.CommandText = "UPDATE sysPreferences SET TemplateVersion='2.0'"
+      versionCmd.ExecuteNonQuery()
+      versionCmd.Dispose()
       Return True
 
     Catch ex As Exception

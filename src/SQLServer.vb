@@ -524,26 +524,26 @@ Public Class SQLServer
         Dim fields As String = ""
         Dim TableSchema = New SchemaData(cnString)
         Dim strValues As String = ""
-        Dim values As String = ""
+        Dim definitions As String = ""
         columns = TableSchema.categories(False)
         For Each column As String In columns
             ' With tables A and B this builds "[A] int , [B] int " and "[A], [B]", and "0, 0" as
             ' the values.
-            values = values & "[" & column & "] int , "
+            definitions = definitions & "[" & column & "] int , "
             fields = fields & "[" & column & "]" & ", "
             strValues += "0, "
         Next
 
         ' Two characters are dropped to remove the trailing ", ". An empty table list gives a
         ' negative length, and Left throws.
-        values = Left(values, values.Length - 2)
+        definitions = Left(definitions, definitions.Length - 2)
         fields = Left(fields, fields.Length - 2)
         strValues = Left(strValues, strValues.Length - 2)
 
         Using cn As New SqlClient.SqlConnection(cnString)
             cn.Open()
             ' This fails if sysTableVersions already exists, and that error is rethrown unchanged.
-            Using cmd As New SqlClient.SqlCommand("CREATE TABLE sysTableVersions (" & values & ")", cn)
+            Using cmd As New SqlClient.SqlCommand("CREATE TABLE sysTableVersions (" & definitions & ")", cn)
                 Try
                     cmd.ExecuteNonQuery()
                     cmd.CommandText = String.Format("Insert INTO sysTableVersions ({0}) VALUES ({1})", fields, strValues)

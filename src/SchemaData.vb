@@ -413,8 +413,8 @@ Public Class SchemaData
             Sql(0) = String.Format("INSERT INTO sysSchema (Rank, Category, Relationship, Child, ChildTable, LinkTable) VALUES ({0},'{1}','{2}','{3}','{4}','{5}')", RankNo + 1, SqlLiteral(newEntity), "Comprises", SqlLiteral(newEntity), SqlLiteral(newEntity), SqlLiteral("Link" & newEntity & newEntity))
 
             Try
-                Dim myCmd3 As New OleDbCommand(Sql(0), myAccess.conn)
-                myCmd3.ExecuteNonQuery()
+                Dim myCmd As New OleDbCommand(Sql(0), myAccess.conn)
+                myCmd.ExecuteNonQuery()
             Catch ex As Exception
                 Throw New Exception("Failed to add UPDATE to sysSchema: " & ex.Message)
             End Try
@@ -1227,7 +1227,7 @@ Public Class SchemaData
     Public Function GetComboList(ByVal comboList As String) As List(Of String)
 
         Dim comboListArray As New List(Of String)
-        Dim teObjectType As DataTable
+        Dim comboData As DataTable
         Dim strService As String
 
         strService = String.Format("SELECT * FROM [sysCombo] WHERE ID='{0}'", comboList)
@@ -1235,21 +1235,21 @@ Public Class SchemaData
         ' Reads from the cached sysCombo. An ID with no row makes CopyToDataTable throw.
         ' Column 0 is taken to be the ID and the values start at column 1.
         drSys = sysCombo.Select("ID='" & SqlLiteral(comboList) & "'")
-        teObjectType = drSys.CopyToDataTable()
+        comboData = drSys.CopyToDataTable()
 
         ' Column 1 is always added, as "" when it is null, so the list's first entry is a
         ' placeholder. Later columns are added only when not null. Example: (ID, NULL, "Red",
         ' NULL, "Blue") gives ["", "Red", "Blue"].
-        If teObjectType.Rows(0)(1) Is System.DBNull.Value Then
+        If comboData.Rows(0)(1) Is System.DBNull.Value Then
             comboListArray.Add("")
         Else
-            comboListArray.Add(teObjectType.Rows(0)(1))
+            comboListArray.Add(comboData.Rows(0)(1))
         End If
 
-        If teObjectType.Columns.Count > 1 Then
-            For n = 2 To teObjectType.Columns.Count - 1
-                If Not teObjectType.Rows(0)(n) Is System.DBNull.Value Then
-                    comboListArray.Add(teObjectType.Rows(0)(n))
+        If comboData.Columns.Count > 1 Then
+            For n = 2 To comboData.Columns.Count - 1
+                If Not comboData.Rows(0)(n) Is System.DBNull.Value Then
+                    comboListArray.Add(comboData.Rows(0)(n))
                 End If
             Next n
         End If
