@@ -4,7 +4,6 @@ Imports System.Text
 Imports System.Data.SqlClient
 
 Public Class DataRecord
-	Dim DS As New DataSet
 	Dim mySQLServer As SQLServer
 	Dim myAccess As OLEDBAccess
 	Public sysSchema As DataTable
@@ -26,9 +25,6 @@ Public Class DataRecord
 
 #Region "Preferences"
 	Public Function GetPreferences(Optional ByVal login As String = "") As DataTable
-		Dim propertiesClause As String = "*"
-		Dim criteriaClause As String = ""
-		Dim orderClause As String = ""
 		Dim myDataTable As DataTable = Nothing
 		Dim myDataTable2 As DataTable = Nothing
 		Dim SQLquery As String = String.Format("SELECT * FROM [sysPreferences]")
@@ -55,12 +51,8 @@ Public Class DataRecord
 	End Function
 
 	Public Sub SetPreferences(preference As String, value As String, Optional ByVal login As String = "")
-		Dim colClause As New StringBuilder("")
-		Dim valueClause As New StringBuilder("")
 		Dim SQLquery As String = ""
 		Dim errormessage As String = "Failed to set preferences"
-
-		Dim restrictedProperties As String() = {"entityType", "ID", "Number1", "Number2", "Number3", "Number4", "Number5", "Number6"}
 
 		SQLquery = String.Format("UPDATE [sysPreferences] SET  {0}='{1}'", preference, Replace(value, "'", "''"))
 		Try
@@ -110,8 +102,6 @@ Public Class DataRecord
 	Public Function GetRecord(dataTableName As String, properties As Dictionary(Of String, Object), ID As Integer, Optional includeDiagram As Boolean = False) As DataTable
 		'This gets an individual record
 		Dim propertiesClause As String = "*"
-		Dim criteriaClause As String = ""
-		Dim orderClause As String = ""
 		Dim myDataTable As New DataTable(dataTableName)
 		Dim SQLquery As String = String.Format("SELECT {0} FROM [{1}] WHERE ID={2}", propertiesClause, dataTableName, ID)
 		Dim errormessage As String = "Failed to get record"
@@ -132,7 +122,6 @@ Public Class DataRecord
 	End Function
 
 	Public Function SelectSearch(dataTableName As String, searchTerm As String, Optional fieldsClause As String = "*", Optional orderClause As String = "Number") As DataTable
-		Dim criteriaClause As String = ""
 		Dim myDataTable As New DataTable(dataTableName)
 		Dim errormessage As String = "Failed to get search data"
 		Dim SQLquery As String = String.Format("SELECT {0} FROM [{1}] WHERE Name LIKE '%{2}%' OR Description LIKE '%{2}%' Or ID={4} ORDER BY {3}", fieldsClause, dataTableName, Replace(searchTerm, "'", "''"), orderClause, CheckIntegerSearch(searchTerm))
@@ -154,10 +143,8 @@ Public Class DataRecord
 		Return myDataTable
 	End Function
 	Private Function CheckIntegerSearch(term As String) As Integer
-		Dim termAsInteger As Integer
 		Try
-			termAsInteger = CInt(term)
-			Return termAsInteger
+			Return CInt(term)
 		Catch ex As Exception
 			Return -1
 		End Try
@@ -236,7 +223,6 @@ Public Class DataRecord
 		Dim properties2 As New Dictionary(Of String, Object)
 		Dim SQLquery As String = ""
 		Dim errormessage As String = "Failed to create new database record"
-		Dim errormessage2 As String = "Failed to get ID Number"
 		Dim UID As Integer
 		Dim UIDNew As Integer
 
@@ -417,8 +403,6 @@ Public Class DataRecord
 
 	Public Function UpdateRecord(dataTableName As String, myProperties As Dictionary(Of String, Object), ID As Integer) As Integer
 
-		Dim propertiesClause As New StringBuilder("")
-		Dim valuesClause As New StringBuilder("")
 		Dim SQLquery As String = ""
 		Dim errormessage As String = "Failed to update record"
 		Dim errormessage2 As String = "Failed to update number"
@@ -884,9 +868,7 @@ Public Class DataRecord
 	End Function
 
 	Public Function GetLinkTable(parentTable As String, child As String, Optional polling As Boolean = False) As String
-		Dim criteriaClause As String = ""
 		Dim SQLquery As String = ""
-		Dim errormessage As String = "Failed to get link table"
 		Dim myDataTable As DataTable
 		Dim DSchema As New SchemaData(cnString)
 
@@ -988,7 +970,6 @@ Public Class DataRecord
 	Public Function GetDiagramLock(diagramType As String, cls As String, ID As Integer) As Boolean
 		'  Get FFBDLock_hide value of an diagram
 		Dim cmdstring As String
-		Dim hideValue As Integer
 
 		cmdstring = String.Format("SELECT {0}Lock_hide FROM  [{1}] WHERE ID={2}", diagramType, cls, ID)
 		Try
@@ -999,8 +980,7 @@ Public Class DataRecord
 					cn.Open()
 					Using cmd As New SqlCommand("", cn)
 						cmd.CommandText = cmdstring
-						hideValue = CInt(cmd.ExecuteScalar())
-						Return hideValue = 1
+						Return CInt(cmd.ExecuteScalar()) = 1
 					End Using
 				End Using
 			End If
@@ -1038,7 +1018,6 @@ Public Class DataRecord
 	End Function
 	Public Function GetClassVersion(ByVal className As String) As Integer
 		Dim cmdstring As String
-		Dim myVersion As Integer
 		Dim errormessage As String = "Failed to get class version"
 
 		cmdstring = String.Format("SELECT [{0}] FROM  sysTableVersions", className)
@@ -1050,8 +1029,7 @@ Public Class DataRecord
 					cn.Open()
 					Using cmd As New SqlCommand("", cn)
 						cmd.CommandText = cmdstring
-						myVersion = CInt(cmd.ExecuteScalar())
-						Return myVersion
+						Return CInt(cmd.ExecuteScalar())
 					End Using
 				End Using
 			End If
@@ -1064,14 +1042,11 @@ Public Class DataRecord
 
 	End Function
 	Public Function SetClassVersion(ByVal className As String) As Integer
-		Dim classVersion As Integer
-
 		Try
 			If DBAccess Then
 				Return myAccess.UpdateClassVersion(className)
 			Else
-				classVersion = mySQLServer.UpdateClassVersion(className)
-				Return classVersion
+				Return mySQLServer.UpdateClassVersion(className)
 			End If
 
 		Catch ex As Exception
@@ -1081,8 +1056,6 @@ Public Class DataRecord
 
 	End Function
 	Public Sub AdduserName(ByVal login As String)
-		Dim classVersion As Integer
-
 		Try
 			If DBAccess Then
 

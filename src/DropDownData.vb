@@ -39,7 +39,6 @@ Public Class DropDownData
             Using cn As New OleDbConnection(cnString)
                 cn.Open()
                 Dim adapter As New OleDbDataAdapter(sql, cn)
-                Dim cmd As OleDbCommand = Nothing
 
                 Try
                     adapter.Fill(tbl)
@@ -54,7 +53,6 @@ Public Class DropDownData
             Using cn As New SqlConnection(cnString)
                 cn.Open()
                 Dim adapter As New SqlDataAdapter(sql, cn)
-                Dim cmd As SqlCommand = Nothing
 
                 Try
                     adapter.Fill(tbl)
@@ -95,7 +93,6 @@ Public Class DropDownData
                 cn.Open()
                 Dim adapter As New OleDbDataAdapter(sql, cn)
                 adapter.SelectCommand.Parameters.AddWithValue("@ID", If(comboList, ""))
-                Dim cmd As OleDbCommand = Nothing
 
                 Try
                     adapter.Fill(tbl)
@@ -111,7 +108,6 @@ Public Class DropDownData
                 cn.Open()
                 Dim adapter As New SqlDataAdapter(sql, cn)
                 adapter.SelectCommand.Parameters.AddWithValue("@ID", If(comboList, ""))
-                Dim cmd As SqlCommand = Nothing
 
                 Try
                     adapter.Fill(tbl)

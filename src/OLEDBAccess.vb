@@ -94,7 +94,6 @@ Public Class OLEDBAccess
   ''' <param name="strError">Error message on failure.</param>
   Public Sub SetDiagramAccess(
    ByVal strSQL As String, ByRef ms As MemoryStream, ByVal strError As String)
-    Dim ChunkSize As Integer = 100
     Dim br As BinaryReader = New BinaryReader(ms)
     ' The stream is read from the start whatever its current position, so a stream just written
     ' to can be passed in directly.
@@ -331,13 +330,9 @@ Public Class OLEDBAccess
     Dim sd As New SchemaData(Me.conn.ConnectionString)
     Dim cmdUID As New OleDbCommand("", conn)
     Dim startUid As Integer
-    Dim tableName, getDataCommand As String
+    Dim getDataCommand As String
     Dim allUpdatedLinkTables As New List(Of String)
     Dim da As OleDbDataAdapter
-    Dim column As New DataColumn("_ID")
-
-    Dim linkRestrictions(3) As String
-    Dim t1 As DataTable
     Dim dt As New DataTable
     Dim linkTable As String
 
@@ -553,7 +548,6 @@ Public Class OLEDBAccess
     Dim tableName As String
     Dim getDataCommand As String
     Dim da As OleDbDataAdapter
-    Dim column As New DataColumn("TABLE_NAME")
 
     Dim linkRestrictions(3) As String
     Try
@@ -626,7 +620,6 @@ Public Class OLEDBAccess
   Public Function AddLockColumns() As Boolean
     Dim tbl As String, sql As String
     Dim sd As New SchemaData(Me.conn.ConnectionString)
-    Dim t As New DataTable
     Try
       Dim dataTableList As List(Of String) = sd.categories(False)
       For Each tbl In dataTableList
@@ -653,8 +646,6 @@ Public Class OLEDBAccess
       Return True
     Catch ex As Exception
       Throw New ApplicationException("Failed to Upgrade the CA Database: " & ex.Message)
-    Finally
-      If t IsNot Nothing Then t.Dispose()
     End Try
   End Function
 
@@ -687,7 +678,6 @@ Public Class OLEDBAccess
   End Function
 
   Public Function CreateLoginTable() As Boolean
-    Dim V As Boolean = False
     Try
       Using dt As New DataTable
         Using da = New OleDbDataAdapter("SELECT Login FROM sysLogin", conn)

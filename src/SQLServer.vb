@@ -105,8 +105,6 @@ Public Class SQLServer
     Public Sub SetDiagramSQLServer(ByVal strSQL As String, ByRef ms As IO.MemoryStream, ByVal strError As String)
         ' adapted from SQLServer sample "Storing and Retrieving Binary Large Objects(BLOBs)
 
-        Dim arraySize As Integer = 100
-
         ' Specify the buffer array
         Dim blob() As Byte
 
@@ -467,7 +465,6 @@ Public Class SQLServer
     Public Function AddLockColumns() As Boolean
 
         Dim tableName As String
-        Dim nameParam As New DataColumn("TABLE_NAME")
         Dim SQL As String
         Dim cnUpgrade As New SqlClient.SqlConnection(cnString)
         Try
@@ -559,7 +556,6 @@ Public Class SQLServer
     End Function
 
     Public Function CreateLoginTable() As Boolean
-        Dim strUpgrade As String = ""
         Dim tableExists As Boolean = False
         Using cn As New SqlClient.SqlConnection(cnString)
             cn.Open()

@@ -104,12 +104,10 @@ Public Class SchemaData
 
     Private Function GetCategories() As List(Of String)
 
-        Dim Str As String
         Dim sysData As DataTable = Nothing
         Dim drSys() As DataRow
         Dim ctList As New List(Of String)
 
-        Str = String.Format("SELECT DISTINCT  Rank, Category from [sysSchema] ORDER BY Rank")
         ' Sorting by Rank before taking distinct categories keeps each category at the
         ' position of its first, lowest-ranked row. Example: rows (1,A), (1,A), (2,B) give [A,
         ' B]. CopyToDataTable throws when sysSchema has no rows.
@@ -164,10 +162,7 @@ Public Class SchemaData
     ''' </summary>
     Private Function GetRelations(Optional ByVal polling As Boolean = False) As Dictionary(Of String, Dictionary(Of String, String))
 
-        Dim Str As String
         Dim rels As New Dictionary(Of String, Dictionary(Of String, String))
-
-        Str = String.Format("SELECT * FROM [sysSchema] ORDER BY Rank, Relationship")
 
         Dim ctgRels As Dictionary(Of String, String)
         Dim sysData As DataTable = Nothing
@@ -196,9 +191,7 @@ Public Class SchemaData
 
     Private Function GetRelationList() As List(Of String)
 
-        Dim Str As String
         Dim sysData As New DataTable("Schema")
-        Str = String.Format("SELECT * FROM [sysSchema] ORDER BY Rank")
         Dim lst As New List(Of String)
 
         Dim drSys() As DataRow
@@ -228,8 +221,6 @@ Public Class SchemaData
     Private Function GetChildMap() As Dictionary(Of String, Dictionary(Of String, String))
 
         Dim sysData As New DataTable("Schema")
-        Dim Str As String
-        Str = String.Format("SELECT * FROM [sysSchema] ORDER BY Rank")
         Dim cm As New Dictionary(Of String, Dictionary(Of String, String))
 
         Dim drSys() As DataRow
@@ -347,9 +338,7 @@ Public Class SchemaData
     ''' Returns a rank-sorted copy of the cached sysSchema. No database query is run here.
     ''' </summary>
     Public Function RefreshData() As DataTable
-        Dim Str As String
         Dim sysData As New DataTable("Schema")
-        Str = String.Format("SELECT * FROM [SysSchema] ORDER BY Rank")
 
         Dim drSys() As DataRow
         drSys = sysSchema.Select("", "Rank")
@@ -1123,12 +1112,10 @@ Public Class SchemaData
     Public Sub ChangeRank(ByVal entity As String, ByVal shift As Integer)
 
         'This function will modify the entity rank by increasing or decreasing a rank by 1.
-        Dim Str As String
         Dim SqlStr(1) As String
         SqlStr(0) = "null"
         SqlStr(1) = "null"
         Dim sysData As New DataTable("Schema")
-        Str = String.Format("SELECT DISTINCT Rank, Category FROM [sysSchema] ORDER BY Rank")
 
         Dim drSys() As DataRow
         drSys = sysSchema.Select("", "Rank")
@@ -1228,9 +1215,7 @@ Public Class SchemaData
 
         Dim comboListArray As New List(Of String)
         Dim comboData As DataTable
-        Dim strService As String
 
-        strService = String.Format("SELECT * FROM [sysCombo] WHERE ID='{0}'", comboList)
         Dim drSys() As DataRow
         ' Reads from the cached sysCombo. An ID with no row makes CopyToDataTable throw.
         ' Column 0 is taken to be the ID and the values start at column 1.
@@ -1270,7 +1255,6 @@ Public Class SchemaData
 
         Dim dt As New DataTable
         Dim SqlStr As String = "SELECT TOP 1 * from sysPreferences"
-        Dim VerNum As String = "2.0"
         Try
 
             Dim PollingColumnExists As Boolean
